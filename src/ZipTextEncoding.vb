@@ -6,7 +6,7 @@ Imports System.Text
 Friend Class ZipTextEncoding
 
 
-    Private Shared ZipEncoder As Encoding = Encoding.GetEncoding(437)
+    Private Shared ZipEncoder As Encoding = CodePagesEncodingProvider.Instance.GetEncoding(437)
 
     ''' <summary>
     '''   We assume that the string needs UTF8 if it does not survive
