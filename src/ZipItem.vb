@@ -100,7 +100,7 @@ Friend Class ZipItem
                             If count < 4000 Then
                                 ReDim buffer(CInt(count - 1))
                             End If
-                            ds.Read(buffer, 0, buffer.Length)
+                            ds.ReadExactly(buffer, 0, buffer.Length)
                             bw.Write(buffer)
                             count -= buffer.Length
                             If count = 0 Then Exit Do
