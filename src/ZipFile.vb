@@ -39,7 +39,7 @@ Public Class ZipFile
             Folder = Folder.Replace("\", "/")
             For Each p In Directory.GetFiles(Folder, "*.*", If(SubFolders, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly))
                 pname = p.Replace("\", "/")
-                pname = pname.Replace(Folder + "/", "")
+                If pname.StartsWith(Folder + "/", StringComparison.Ordinal) Then pname = pname.Substring(Folder.Length + 1)
                 Items.Add(New ZipItem(p, pname))
             Next
         Else
@@ -81,7 +81,7 @@ Public Class ZipFile
     Private Shared Function IsInsideFolder(folder As String, target As String) As Boolean
         Dim baseFull As String = Path.GetFullPath(folder + "/")
         Dim targetFull As String = Path.GetFullPath(target)
-        Return targetFull.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase)
+        Return targetFull.StartsWith(baseFull, StringComparison.Ordinal)
     End Function
     Public ReadOnly Property ItemInfos As ZipItemInfo()
         Get

@@ -71,7 +71,7 @@ Friend Class ZipItem
     Public Sub Export(OutFile As String)
         ' Compress / Original die '
         ' Achtung auch DataDescriptor hier beachten!
-        OutFile = OutFile.Replace("\", "/")
+        OutFile = Path.GetFullPath(OutFile).Replace("\", "/")
         DataStream.Position = Header.ZipOffset
         Dim folder As String = OutFile.Remove(OutFile.LastIndexOf("/"))
         If Directory.Exists(folder) = False Then
