@@ -7,7 +7,8 @@ Public Class ZipFileTests
 
     Private ReadOnly T As String = "zt" & Guid.NewGuid().ToString("N").Substring(0, 8)
 
-    ' T/a.txt, T/sub/big.txt (base64 of random bytes, few hundred KB), T/sub/empty, T/T/c.txt (a folder named as the tree)
+    ' T/a.txt, T/sub/big.txt (base64 of random bytes, few hundred KB), T/sub/empty, and T/T/c.txt:
+    ' a folder named as the tree, whose name AddFolder must keep (it cuts only the leading folder)
     Private Sub MakeTree()
         Directory.CreateDirectory(T & "/sub")
         Directory.CreateDirectory(T & "/" & T)
