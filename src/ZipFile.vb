@@ -111,7 +111,7 @@ Public Class ZipFile
         r._canWrite = False
         r._canRead = True
 
-        r.DataStream = New FileStream(FileName, FileMode.Open)
+        r.DataStream = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         r.Reader = New BinaryReader(r.DataStream)
         Dim v As Integer = 0
         Dim HeaderOff As Long = 0
@@ -158,6 +158,7 @@ Public Class ZipFile
         Return r
     End Function
     Public Sub Save(Output As String)
+        If Not CanWrite Then Throw New Exception("Zip is ReadOnly.")
         Using s As New FileStream(Output, IO.FileMode.Create)
             Using bw As New BinaryWriter(s)
                 For Each it As ZipItem In Items
@@ -194,6 +195,9 @@ Public Class ZipFile
         If Not Me.disposedValue Then
 
             If disposing Then
+                For Each it As ZipItem In Items
+                    it.Dispose()
+                Next
                 If DataStream IsNot Nothing Then
                     DataStream.Dispose()
                 End If

@@ -44,14 +44,14 @@ Friend Class ZipItem
         FilePath = File
         File = File.Replace("\", "/")
         FileName = File.Substring(File.LastIndexOf("/") + 1)
-        DataStream = New FileStream(File, FileMode.Open)
+        DataStream = New FileStream(File, FileMode.Open, FileAccess.Read)
         CreateHash()
     End Sub
     Public Sub New(File As String, Name As String)
         FilePath = File
         File = File.Replace("\", "/")
         FileName = Name
-        DataStream = New FileStream(File, FileMode.Open)
+        DataStream = New FileStream(File, FileMode.Open, FileAccess.Read)
         CreateHash()
     End Sub
     Private Sub CreateHash()
@@ -150,6 +150,7 @@ Friend Class ZipItem
                     If count = 0 Then Exit Do
                 Loop
             End Using
+            If stream.Length = oldpos Then bw.Write(New Byte() {3, 0}) ' an empty file still needs the final (empty) deflate block
             CompressSize = stream.Length - oldpos
             stream.Position -= CompressSize
             stream.Position -= ZipTextEncoding.EncodeText(FileName).Length

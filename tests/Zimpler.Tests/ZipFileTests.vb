@@ -7,7 +7,7 @@ Public Class ZipFileTests
 
     Private ReadOnly T As String = "zt" & Guid.NewGuid().ToString("N").Substring(0, 8)
 
-    ' T/a.txt, T/sub/big.txt (base64 of random bytes, few hundred KB), T/sub/empty, and T/T/c.txt:
+    ' T/a.txt, T/sub/big.txt (read-only, base64 of random bytes, few hundred KB), T/sub/empty, and T/T/c.txt:
     ' a folder named as the tree, whose name AddFolder must keep (it cuts only the leading folder)
     Private Sub MakeTree()
         Directory.CreateDirectory(T & "/sub")
@@ -19,6 +19,7 @@ Public Class ZipFileTests
         File.WriteAllText(T & "/sub/big.txt", Convert.ToBase64String(bytes, Base64FormattingOptions.InsertLineBreaks))
         File.WriteAllBytes(T & "/sub/empty", {})
         File.WriteAllText(T & "/" & T & "/c.txt", "in a folder named as the tree")
+        File.SetAttributes(T & "/sub/big.txt", FileAttributes.ReadOnly)
     End Sub
 
     Private Sub SaveTree()
@@ -27,6 +28,7 @@ Public Class ZipFileTests
             z.AddFolder(T)
             z.Save(T & ".zip")
         End Using
+        File.SetAttributes(T & ".zip", FileAttributes.ReadOnly)
     End Sub
 
     ' The CRC-32 that System.IO.Compression writes for these bytes.
@@ -68,6 +70,7 @@ Public Class ZipFileTests
                 e.ExtractToFile(T & "-entry", True)
                 Assert.Equal(data, File.ReadAllBytes(T & "-entry"))
                 Assert.Equal(ReferenceCrc(data), e.Crc32)
+                Assert.True(e.CompressedLength > 0) ' a deflate stream, even of an empty file, holds its final block
             Next
             Assert.True(a.GetEntry("big.txt").CompressedLength < a.GetEntry("big.txt").Length)
         End Using
