@@ -119,12 +119,12 @@ Public Class ZipFile
             Dim Signature As UInteger = r.Reader.ReadUInt32
             r.DataStream.Position -= 4
             Select Case Signature
-                Case Is = 67324752 '0x4034B50
+                Case Is = ZipItemHeader.Sign
                     r.Items.Add(ZipItem.FromStream(r.Reader))
                 Case Is = 33639248 '0x2014B50 CentralFileHeader Vorhanden
                     r.Items(v).CentralHeader = ZipCentralHeader.ReadHeader(r.Reader)
                     v += 1
-                Case Is = 101010256 'EndCentralFolder gefunden '50 4B 05 06
+                Case Is = EndCentralHeader 'EndCentralFolder gefunden '50 4B 05 06
                     Exit Do
                 Case Else
                     r.Reader.BaseStream.Seek(0, SeekOrigin.End)
@@ -145,7 +145,7 @@ Public Class ZipFile
                                 zi.CentralHeader = ch
                                 r.Items.Add(zi)
                                 r.Reader.BaseStream.Position = HeaderOff
-                            Case Is = 101010256 'EndCentralFolder gefunden '50 4B 05 06
+                            Case Is = EndCentralHeader 'EndCentralFolder gefunden '50 4B 05 06
                                 Exit Do
                             Case Else
                                 Throw New Exception("Cant't read Zip")

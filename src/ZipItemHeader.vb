@@ -17,7 +17,7 @@ Friend Class ZipItemHeader
     Public Shared Function ReadHeader(br As BinaryReader) As ZipItemHeader
         Dim r As New ZipItemHeader
         With br
-            If br.ReadUInt32 = &H4034B50 Then
+            If br.ReadUInt32 = Sign Then
                 r.Version = br.ReadUInt16
                 r.Flag = br.ReadUInt16
                 r.CompressMethod = CType(br.ReadUInt16, CompressMethod)
