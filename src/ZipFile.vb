@@ -113,7 +113,7 @@ Public Class ZipFile
 
         r.DataStream = New FileStream(FileName, FileMode.Open, FileAccess.Read)
         r.Reader = New BinaryReader(r.DataStream)
-        Dim v As Integer = 0
+        Dim centralIndex As Integer = 0
         Dim HeaderOff As Long = 0
         Do
             Dim Signature As UInteger = r.Reader.ReadUInt32
@@ -122,8 +122,8 @@ Public Class ZipFile
                 Case Is = ZipItemHeader.Sign
                     r.Items.Add(ZipItem.FromStream(r.Reader))
                 Case Is = 33639248 '0x2014B50 CentralFileHeader Vorhanden
-                    r.Items(v).CentralHeader = ZipCentralHeader.ReadHeader(r.Reader)
-                    v += 1
+                    r.Items(centralIndex).CentralHeader = ZipCentralHeader.ReadHeader(r.Reader)
+                    centralIndex += 1
                 Case Is = EndCentralHeader 'EndCentralFolder gefunden '50 4B 05 06
                     Exit Do
                 Case Else

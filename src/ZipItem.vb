@@ -36,7 +36,7 @@ Friend Class ZipItem
         End Get
     End Property
     Protected Friend CentralHeader As ZipCentralHeader
-    Private Offest As UInteger
+    Private LocalHeaderOffset As UInteger
     Public Sub New()
 
     End Sub
@@ -45,16 +45,16 @@ Friend Class ZipItem
         File = File.Replace("\", "/")
         FileName = File.Substring(File.LastIndexOf("/") + 1)
         DataStream = New FileStream(File, FileMode.Open, FileAccess.Read)
-        CreateHash()
+        Rewind()
     End Sub
     Public Sub New(File As String, Name As String)
         FilePath = File
         File = File.Replace("\", "/")
         FileName = Name
         DataStream = New FileStream(File, FileMode.Open, FileAccess.Read)
-        CreateHash()
+        Rewind()
     End Sub
-    Private Sub CreateHash()
+    Private Sub Rewind()
         DataStream.Position = 0
     End Sub
 
@@ -114,7 +114,7 @@ Friend Class ZipItem
         End Using
     End Sub
     Protected Friend Sub WriteFileHeader(bw As BinaryWriter, stream As Stream)
-        Offest = stream.Position
+        LocalHeaderOffset = stream.Position
         Dim by() As Byte = ZipTextEncoding.EncodeText(FileName)
         Dim utf As UInt16 = 0
         If ZipTextEncoding.isUTF8Text(FileName) Then utf = utf Or &H800
@@ -201,7 +201,7 @@ Friend Class ZipItem
             .Write(CUShort(0)) '' InternalFileAttributes
             .Write(CUInt(32)) ''ExternalFileAttributes
 
-            .Write(Offest) ''OffestOfLocalHeader
+            .Write(LocalHeaderOffset)
             .Write(by)
         End With
     End Sub
