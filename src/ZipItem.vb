@@ -192,7 +192,7 @@ Friend Class ZipItem
             .Write(Compression) ' CompressMethod 2 byte
             .Write(CUInt(0))       ' Zeit Datum // 4 byte
             .Write(CRCHash)    ' Hash // 4 byte
-            .Write(CUInt(CompressSize))       ' CompressedFileSize // 4 byte
+            .Write(CompressSize)       ' CompressedFileSize // 4 byte
             .Write(CUInt(DataStream.Length)) ' OriginalFileSize
             .Write(CUShort(by.Length)) ' FileName Länge
             .Write(CUShort(0)) ' FeldLänge
